@@ -15,7 +15,7 @@ Partial Public Class EPAR4Handler
 #Region "Validate Only"
 #End Region
 
-    Private _errorStatus As Integer
+    Private _cachedSeverity As Integer
 #End Region
 
 #Region "EDD Hook Handlers"

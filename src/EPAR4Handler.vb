@@ -43,6 +43,7 @@ Partial Public Class EPAR4Handler
     Private segmentType As EarthSoft.EDP.EddColumn
     Private Sample_Tst As EarthSoft.EDP.EddRelation
     Private sampleRow As System.Data.DataRow
+    Private _testAlternateKey As EarthSoft.EDP.EddCustomHandler.TestAlternateKey
 
     Private sampleTypeCode_for_ERR21 As System.Collections.Specialized.StringCollection = New System.Collections.Specialized.StringCollection()
     Private sampleTypeCode_for_ERR39 As System.Collections.Specialized.StringCollection = New System.Collections.Specialized.StringCollection()

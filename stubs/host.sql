@@ -1,0 +1,21 @@
+-- Makes an empty host database (SQLite): the tables the handler's SQL and the package read.
+create table id_counter (last_id integer not null);
+insert into id_counter values (1000);
+create table rt_sample_type (sample_type_code text primary key, sample_type_class text, needs_parent_sample text);
+create table VW_Field_Parameters (cas_rn text primary key, chemical_name text);
+create table VW_Lab_Parameters (cas_rn text primary key, chemical_name text);
+create table rt_county (state_code text, county_code text);
+create table rt_qualifier (qualifier text primary key);
+create table rt_analyte_detail (cas_rn text, chemical_name text, analyte_type text, remark text, status_flag text);
+create table rt_matrix_class (matrix_class text primary key, matrix_class_desc text, status_flag text, ebatch integer);
+create table rt_company_type (company_type text primary key, company_type_desc text, status_flag text, ebatch integer);
+create table dt_location (facility_id integer, sys_loc_code text, primary key (facility_id, sys_loc_code));
+create table dt_coordinate (facility_id integer, sys_loc_code text, x_coord real, y_coord real);
+create table dt_subfacility (facility_id integer, subfacility_code text);
+create table dt_sample (facility_id integer, sample_id integer primary key, sys_sample_code text, start_depth real, end_depth real, depth_unit text);
+create table dt_task (facility_id integer, task_code text);
+create table dt_file (facility_id integer, file_id integer primary key, file_name text, file_type text);
+create table dt_chain_of_custody (facility_id integer, chain_of_custody_id integer primary key, chain_of_custody text);
+create table dt_chain_of_custody_mag (facility_id integer, chain_of_custody_mag_id integer primary key, chain_of_custody_id integer, sample_id integer, method_analyte_group_code text, spm_contract_mag_id integer);
+create table dt_chain_of_custody_mag_member (facility_id integer, chain_of_custody_mag_member_id integer primary key, chain_of_custody_id integer, chain_of_custody_mag_id integer, cas_rn text, analytic_method text, total_or_dissolved text, spm_contract_method_id integer);
+create table dt_chain_of_custody_mag_cont (facility_id integer, chain_of_custody_mag_cont_id integer primary key, chain_of_custody_mag_id integer, container_code text, max_turnaround_days text, filtered text, preservative text);
