@@ -1,6 +1,6 @@
 ' Stand-in for the host program's format definition: a DataSet with one EddTable per section of
 ' the format's XSD, its keys and relations, and the package (host database) it maps into. It
-' attaches a custom handler the way the host does.
+' attaches a custom handler and loads an EDD folder the way the host does.
 Namespace EarthSoft.EDP
     Public Class EddFormatDefinition
         Inherits DataSet
@@ -56,6 +56,34 @@ Namespace EarthSoft.EDP
         Public Sub Attach(handler As EddCustomHandler)
             handler.Err = New EddError()
             handler.AddDataHandlers(Me)
+        End Sub
+
+        ' Loads an EDD folder: one tab-separated <section>.txt per section, values in the
+        ' format's column order, every line a row. Then every value of every row is set again,
+        ' so that each check runs over the complete data.
+        Public Sub Load(folder As String)
+            Dim loaded As New List(Of EddTable)
+            For Each table As EddTable In Tables
+                Dim file As String = Path.Combine(folder, table.TableName & ".txt")
+                If Not IO.File.Exists(file) Then Continue For
+                For Each line As String In IO.File.ReadAllLines(file)
+                    Dim values(table.Columns.Count - 1) As Object
+                    Dim texts() As String = line.Split(ControlChars.Tab)
+                    For i As Integer = 0 To values.Length - 1
+                        values(i) = If(i < texts.Length AndAlso texts(i) <> String.Empty, CObj(texts(i)), DBNull.Value)
+                    Next
+                    table.Rows.Add(values)
+                Next
+                table.RaiseAfterDataLoad()
+                loaded.Add(table)
+            Next
+            For Each table As EddTable In loaded
+                For Each row As DataRow In table.Rows
+                    For Each column As DataColumn In table.Columns
+                        row(column) = row(column)
+                    Next
+                Next
+            Next
         End Sub
 
         Public Function IsCommentRow(row As DataRow) As Boolean
