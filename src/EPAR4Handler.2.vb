@@ -19,7 +19,7 @@ Partial Public Class EPAR4Handler
             Case "detect_flag", "quantitation_limit", "result_value"
                 ERR15(e)
             Case "qualifier"
-                resultChecker.VerifyQualifiers(e)
+                VerifyQualifiers(e)
             Case "sys_loc_code"
                 ERR13(e)
             Case "project_id", "sample_name", "result_date"
@@ -145,7 +145,7 @@ Partial Public Class EPAR4Handler
             Case "reporting_detection_limit", "detection_limit_unit"
                 ERR30(e)
             Case "interpreted_qualifiers"
-                resultChecker.VerifyQualifiers(e)
+                VerifyQualifiers(e)
             Case "result_type_code"
                 ERR22(e)
                 ERR23(e)

@@ -351,8 +351,9 @@ Partial Public Class EPAR4Handler
                 End If
 
                 ' The matrix and type codes are upper-cased before comparing. Entries in
-                ' sampleTypeCode_for_DQM21 must therefore be upper-case to match.
-                If ((drow("percent_moisture") Is DBNull.Value) AndAlso (ToUpper(sampleRow("sample_matrix_code")) = "SO")) OrElse (ToUpper(sampleRow("sample_matrix_code")) = "SE" AndAlso sampleTypeCode_for_DQM21.Contains(ToUpper(sampleRow("sample_type_code")))) Then
+                ' sampleTypeCode_for_DQM21 must therefore be upper-case to match. A null
+                ' percent_moisture is flagged for SO and SE samples of the listed types only.
+                If (drow("percent_moisture") Is DBNull.Value) AndAlso (ToUpper(sampleRow("sample_matrix_code")) = "SO" OrElse ToUpper(sampleRow("sample_matrix_code")) = "SE") AndAlso sampleTypeCode_for_DQM21.Contains(ToUpper(sampleRow("sample_type_code"))) Then
                     AddError(e.Row, e.Row.Table.Columns("percent_moisture"), CType(1, EddErrors))
                 Else
                     RemoveError(e.Row, e.Row.Table.Columns("percent_moisture"), CType(1, EddErrors))

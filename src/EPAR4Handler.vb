@@ -399,7 +399,7 @@ Partial Public Class EPAR4Handler
                 ERR30(e)
 
             Case "interpreted_qualifiers"
-                resultChecker.VerifyQualifiers(e)
+                VerifyQualifiers(e)
 
             Case "result_type_code"
                 ERR22(e)
