@@ -46,6 +46,37 @@ Friend Class Host
         Return Handler
     End Function
 
+    ' Writes the section's EDD file: the first text names the columns (separated by "|"), each
+    ' other text is a row with the values of those columns; the rest stay empty.
+    Public Sub Write(section As String, columns As String, ParamArray rows() As String)
+        Dim names() As String = columns.Split("|"c)
+        Dim table As DataTable = Format.Tables(section)
+        Dim lines As New List(Of String)
+        For Each text As String In rows
+            Dim values(table.Columns.Count - 1) As String
+            Dim given() As String = text.Split("|"c)
+            For i As Integer = 0 To names.Length - 1
+                values(table.Columns(names(i)).Ordinal) = given(i)
+            Next
+            lines.Add(String.Join(vbTab, values))
+        Next
+        Directory.CreateDirectory(Path.Combine(Folder, "edd"))
+        File.WriteAllLines(Path.Combine(Folder, "edd", section & ".txt"), lines)
+    End Sub
+
+    ' Loads the EDD files written, then gives the rows of the section named.
+    Public Function Load(section As String) As DataRowCollection
+        Format.Load(Path.Combine(Folder, "edd"))
+        Return Format.Tables(section).Rows
+    End Function
+
+    ' The names of the errors that a column of the row carries, separated by commas.
+    Public Shared Function Errors(row As DataRow, column As String) As String
+        Dim list As New EddError()
+        list.Parse(row.GetColumnError(column))
+        Return String.Join(",", list.Codes)
+    End Function
+
     ' A new row of a section, with the values given as column/value pairs.
     Public Function Row(section As String, ParamArray pairs() As Object) As DataRow
         Dim result As DataRow = Format.Tables(section).NewRow()
