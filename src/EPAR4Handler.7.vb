@@ -17,7 +17,7 @@ Partial Public Class EPAR4Handler
                 edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("detect_flag"))
                 edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("quantitation_limit"))
             Case "reporting_detection_limit"
-                edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("reporting_detection_unit"))
+                edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("detection_limit_unit"))
             Case "result_type_code"
                 edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("detect_flag"))
             Case "test_batch_id"
