@@ -14,7 +14,7 @@ Module Program
         Dim format As New EddFormatDefinition(Path.Combine(here, "EPAR4.xsd"), New EddPackage(Path.Combine(here, "package.xsd"), connection))
         Dim handler As New EPAR4Handler()
         format.Attach(handler)
-        format.Load(args(0))
+        format.LoadEdd(args(0))
 
         Dim errors As New EddError()
         For Each table As DataTable In format.Tables

@@ -61,7 +61,7 @@ Namespace EarthSoft.EDP
         ' Loads an EDD folder: one tab-separated <section>.txt per section, values in the
         ' format's column order, every line a row. Then every value of every row is set again,
         ' so that each check runs over the complete data.
-        Public Sub Load(folder As String)
+        Public Sub LoadEdd(folder As String)
             Dim loaded As New List(Of EddTable)
             For Each table As EddTable In Tables
                 Dim file As String = Path.Combine(folder, table.TableName & ".txt")

@@ -66,7 +66,7 @@ Friend Class Host
 
     ' Loads the EDD files written, then gives the rows of the section named.
     Public Function Load(section As String) As DataRowCollection
-        Format.Load(Path.Combine(Folder, "edd"))
+        Format.LoadEdd(Path.Combine(Folder, "edd"))
         Return Format.Tables(section).Rows
     End Function
 
