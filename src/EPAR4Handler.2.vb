@@ -410,14 +410,14 @@ Partial Public Class EPAR4Handler
             End If
 
             ' The next source is the package's dt_location, keyed by facility id and code. After
-            ' that come the shared cache and then the database.
+            ' that come this check's own cache and then the database.
             If Not CType(_formatDefinition.package, DataSet).Tables("dt_location").Rows.Find(New Object() {_package.Connection.FacilityId, value}) Is Nothing Then
                 Me.RemoveError(e.Row, e.Column, EddErrors.INVALID_PARENT_LOCATION)
                 Return
             End If
 
-            If _dbLocations.ContainsKey(value) Then
-                If _dbLocations(value) Then
+            If _dbParentLocations.ContainsKey(value) Then
+                If _dbParentLocations(value) Then
                     Me.RemoveError(e.Row, e.Column, EddErrors.INVALID_PARENT_LOCATION)
                 Else
                     Me.AddError(e.Row, e.Column, EddErrors.INVALID_PARENT_LOCATION)
@@ -431,10 +431,10 @@ Partial Public Class EPAR4Handler
 
             If Not obj Is Nothing AndAlso CInt(obj) > 0 Then
                 Me.RemoveError(e.Row, e.Column, EddErrors.INVALID_PARENT_LOCATION)
-                _dbLocations.Add(value, True)
+                _dbParentLocations.Add(value, True)
             Else
                 Me.AddError(e.Row, e.Column, EddErrors.INVALID_PARENT_LOCATION)
-                _dbLocations.Add(value, False)
+                _dbParentLocations.Add(value, False)
             End If
         Else
             Me.RemoveError(e.Row, e.Column, EddErrors.INVALID_PARENT_LOCATION)

@@ -61,6 +61,7 @@ Partial Public Class EPAR4Handler
     ''' </summary>
     Private Const VI_TEST_CRITERIA As String = "sys_sample_code = '{0}' AND lab_anl_method_name = '{1}' AND analysis_date = '{2}' AND fraction = '{3}' AND test_type = '{4}' and column_number = '{5}'"
     Private _dbLocations As Dictionary(Of String, Boolean) = New Dictionary(Of String, Boolean)()
+    Private _dbParentLocations As Dictionary(Of String, Boolean) = New Dictionary(Of String, Boolean)()
     Private TestIdFilter As String = String.Empty
     Private dbTaskCodes As Dictionary(Of String, Boolean) = New Dictionary(Of String, Boolean)()
     Private cocCreateEnum As String = String.Empty

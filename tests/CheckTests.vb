@@ -136,6 +136,7 @@ Public Class CheckTests
     Public Sub LocationChecks()
         Dim host As New Host()
         host.Insert("dt_location", 1, "PARENT-DB")
+        host.Insert("dt_coordinate", 1, "COORD-ONLY", 1, 1)
         host.Attach()
         host.Format.Package.Tables("dt_location").Rows.Add(1, "PARENT-PKG")
         host.Write("VELBEVIK_Location_v1", "sys_loc_code|site_code|parent_loc_code|surf_elev|elev_unit|elev_datum_code|elev_collect_method_code",
@@ -148,6 +149,10 @@ Public Class CheckTests
         Next
         Assert.Equal("", Host.Errors(rows(1), "parent_loc_code"))
         Assert.Equal("INVALID_PARENT_LOCATION", Host.Errors(rows(2), "parent_loc_code"))
+        ' A sample location known from dt_coordinate alone is no parent location.
+        host.Row("VELBEVIK_FSample_v1", "sys_sample_code", "S1")("sys_loc_code") = "COORD-ONLY"
+        rows(3)("parent_loc_code") = "COORD-ONLY"
+        Assert.Equal("INVALID_PARENT_LOCATION", Host.Errors(rows(3), "parent_loc_code"))
         Dim sites As DataRowCollection = host.Format.Tables("VELBEVIK_SiteLoc_v1").Rows
         Assert.Equal("", Host.Errors(sites(0), "site_code"))
         Assert.Equal("MISSING_SITE", Host.Errors(sites(1), "site_code"))
