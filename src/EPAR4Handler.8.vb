@@ -638,7 +638,7 @@ Partial Public Class EPAR4Handler : Inherits EddCustomHandler
                     extendMagIdWhere = " and spm_contract_mag_id=@spm_contract_mag_id"
                 End If
 
-                cmd.CommandText = String.Format("select chain_of_custody_mag_id from dt_chain_of_custody_mag where facility_id=@facility_id and sample_id=@sample_id and (method_analyte_group_code=@group_code{0}){1}", extendMagGroupCode, extendMagIdWhere)
+                cmd.CommandText = String.Format("select chain_of_custody_mag_id from dt_chain_of_custody_mag where facility_id=@facility_id and chain_of_custody_id=@chain_of_custody_id and sample_id=@sample_id and (method_analyte_group_code=@group_code{0}){1}", extendMagGroupCode, extendMagIdWhere)
 
                 Dim p As IDbDataParameter = cmd.CreateParameter
                 p.DbType = DbType.Int64
@@ -656,6 +656,12 @@ Partial Public Class EPAR4Handler : Inherits EddCustomHandler
                 p.DbType = DbType.String
                 p.ParameterName = "@group_code"
                 p.Value = MagGroupCode
+                cmd.Parameters.Add(p)
+
+                p = cmd.CreateParameter
+                p.DbType = DbType.Int64
+                p.ParameterName = "@chain_of_custody_id"
+                p.Value = cocId
                 cmd.Parameters.Add(p)
 
                 p = cmd.CreateParameter

@@ -214,6 +214,7 @@ Public Class MappingTests
         Assert.Equal(43, handler.GetCOCMagId(Analysis(host, "COC-DB", "PFAS")))
         Assert.Equal(42, handler.GetCOCMagId(host.Row("ContractMagSPM_Bottles", "chain_of_custody", "COC-B", "sys_sample_code", "S-DB", "method_analyte_group_code", "SVOC", "spm_contract_mag_id", "5")))
         Assert.Equal(-1, handler.GetCOCMagId(missing))
+        Assert.Equal(-1, handler.GetCOCMagId(Analysis(host, "COC-B", "VOC")))
         Assert.Equal(1001, handler.GetCreateCOCMagId(missing))
         Assert.Equal(1001, handler.GetCOCMagId(missing))
     End Sub
