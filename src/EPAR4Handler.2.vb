@@ -121,8 +121,10 @@ Partial Public Class EPAR4Handler
             Case "percent_moisture"
                 ValidatePercentMoisture(e, Sample_Tst)
             Case "lab_name_code"
+                ValidateLabNameCode(e)
             Case "analysis_location"
                 ERR28(e)
+                ValidateLabNameCode(e)
             Case "lab_sample_id"
                 ERR28(e)
 
@@ -394,6 +396,17 @@ Partial Public Class EPAR4Handler
             Me.AddError(e.Row, e.Row.Table.Columns("lab_sample_id"), EddErrors.MISSING_LAB_ID)
         Else
             Me.RemoveError(e.Row, e.Row.Table.Columns("lab_sample_id"), EddErrors.MISSING_LAB_ID)
+        End If
+    End Sub
+
+    Friend Sub ValidateLabNameCode(ByVal e As DataColumnChangeEventArgs)
+        Dim row As DataRow = e.Row
+        ' An analysis location of LB or FL requires a lab name code, as customError14 says.
+        Dim location As String = row("analysis_location").ToString.ToUpper
+        If (location = "LB" OrElse location = "FL") AndAlso row.IsNull("lab_name_code") Then
+            Me.AddError(e.Row, e.Row.Table.Columns("lab_name_code"), EddErrors.customError14)
+        Else
+            Me.RemoveError(e.Row, e.Row.Table.Columns("lab_name_code"), EddErrors.customError14)
         End If
     End Sub
 

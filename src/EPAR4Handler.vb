@@ -466,8 +466,10 @@ Partial Public Class EPAR4Handler
             Case "percent_moisture"
                 ValidatePercentMoisture(e, Sample_Tst)
             Case "lab_name_code"
+                ValidateLabNameCode(e)
             Case "analysis_location", "lab_sample_id"
                 ERR28(e)
+                ValidateLabNameCode(e)
             Case "qc_level"
                 ERR14(e)
         End Select

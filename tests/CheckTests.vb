@@ -78,10 +78,20 @@ Public Class CheckTests
     Public Sub TestChecks(section As String)
         Dim host As New Host()
         Dim handler As EPAR4Handler = host.Attach()
-        host.Write(section, "sys_sample_code|analysis_location|lab_sample_id|qc_level", "S1|LB||", "S2|LB|L2|", "S3|FI||")
+        host.Write(section, "sys_sample_code|analysis_location|lab_sample_id|qc_level|lab_name_code", "S1|LB|||", "S2|LB|L2||LAB1", "S3|FI|||", "S4|FL|||")
         Dim rows As DataRowCollection = host.Load(section)
         Assert.Equal("MISSING_LAB_ID", Host.Errors(rows(0), "lab_sample_id"))
+        Assert.Equal("customError14", Host.Errors(rows(0), "lab_name_code"))
         Assert.False(rows(1).HasErrors OrElse rows(2).HasErrors)
+        Assert.Equal("customError14", Host.Errors(rows(3), "lab_name_code"))
+
+        ' The lab name rule runs again when the lab name or the analysis location changes.
+        rows(1)("lab_name_code") = DBNull.Value
+        rows(3)("analysis_location") = "FI"
+        Assert.Equal("customError14", Host.Errors(rows(1), "lab_name_code"))
+        Assert.Equal("", Host.Errors(rows(3), "lab_name_code"))
+        rows(1)("lab_name_code") = "LAB1"
+        Assert.Equal("", Host.Errors(rows(1), "lab_name_code"))
 
         ' The qc level check only clears its error, for R4C or R4E.
         Dim qcLevel As DataColumn = rows(1).Table.Columns("qc_level")
