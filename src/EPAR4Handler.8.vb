@@ -247,16 +247,22 @@ Partial Public Class EPAR4Handler : Inherits EddCustomHandler
 
 
     ''' <summary>
-    ''' Adds one rt_analyte_detail row on every call, holding the CAS number, three nulls and status
-    ''' R, then returns the CAS number for the mapped column.
+    ''' Adds an rt_analyte_detail row for a CAS number the table does not hold yet, with three nulls
+    ''' and status R, then returns the CAS number for the mapped column.
     ''' </summary>
     Public Function Populate_lnapl_analyte_detail(ByVal eddRow As DataRow, targetRow As DataRow) As String
-        targetRow.Table.DataSet.Tables("rt_analyte_detail").Rows.Add(eddRow("lnapl_cas_rn"), DBNull.Value, DBNull.Value, DBNull.Value, "R")
+        Dim details As DataTable = targetRow.Table.DataSet.Tables("rt_analyte_detail")
+        If details.Select(String.Format("cas_rn='{0}'", eddRow("lnapl_cas_rn").ToString().Replace("'", "''"))).Length = 0 Then
+            details.Rows.Add(eddRow("lnapl_cas_rn"), DBNull.Value, DBNull.Value, DBNull.Value, "R")
+        End If
         Return CStr(eddRow("lnapl_cas_rn"))
     End Function
 
     Public Function Populate_dnapl_analyte_detail(ByVal eddRow As DataRow, targetRow As DataRow) As String
-        targetRow.Table.DataSet.Tables("rt_analyte_detail").Rows.Add(eddRow("dnapl_cas_rn"), DBNull.Value, DBNull.Value, DBNull.Value, "R")
+        Dim details As DataTable = targetRow.Table.DataSet.Tables("rt_analyte_detail")
+        If details.Select(String.Format("cas_rn='{0}'", eddRow("dnapl_cas_rn").ToString().Replace("'", "''"))).Length = 0 Then
+            details.Rows.Add(eddRow("dnapl_cas_rn"), DBNull.Value, DBNull.Value, DBNull.Value, "R")
+        End If
         Return CStr(eddRow("dnapl_cas_rn"))
     End Function
 

@@ -145,6 +145,9 @@ Public Class MappingTests
         Assert.Equal("79-01-6", handler.Populate_dnapl_analyte_detail(water, target))
         Dim details As DataRowCollection = package.Tables("rt_analyte_detail").Rows
         Assert.Equal({"8006-61-9", "R", "79-01-6", "R"}, {details(0)("cas_rn"), details(0)("status_flag"), details(1)("cas_rn"), details(1)("status_flag")})
+        ' A CAS number already there is not added again.
+        Assert.Equal("8006-61-9", handler.Populate_lnapl_analyte_detail(host.Row("VELBEVIK_WaterTable_v1", "lnapl_cas_rn", "8006-61-9"), target))
+        Assert.Equal(2, details.Count)
 
         For i As Integer = 1 To 2
             Assert.Equal("LAB", handler.MatrixClass_LAB(water, target))
