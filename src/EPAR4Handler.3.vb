@@ -163,7 +163,7 @@ Partial Public Class EPAR4Handler
             Dim dv As DataView = New DataView(_package.Tables("rt_county"))
             ' The county must match together with its state. The same county_code under another
             ' state_code still fails.
-            dv.RowFilter = ($"county_code = '{e.Row(countyName).ToString()}' and state_code = '{e.Row(stateName).ToString()}'")
+            dv.RowFilter = ($"county_code = '{e.Row(countyName).ToString().Replace("'", "''")}' and state_code = '{e.Row(stateName).ToString().Replace("'", "''")}'")
             If Not dv.ToTable.Rows.Count > 0 Then
                 AddError(e.Row, e.Row.Table.Columns(countyName), CType(28, EddErrors))
             Else

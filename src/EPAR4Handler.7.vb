@@ -96,9 +96,7 @@ Partial Public Class EPAR4Handler
 
     Public Function GetIDQuery(ByVal query As String) As Integer
         Try
-            ' A single brace left in the query makes Format throw, and the handler below turns
-            ' that into 0.
-            Dim sql As String = String.Format(query)
+            Dim sql As String = query
             Dim id As Object = _formatDefinition.package.Connection.ExecuteScalar(sql)
             If Not id Is Nothing AndAlso id IsNot DBNull.Value Then
                 Return CInt(id)
@@ -135,7 +133,7 @@ Partial Public Class EPAR4Handler
             Return String.Format("{0}{1}{2:MMddyyyyHHmmss}", eddRow("project_number"), eddRow("sample_name"), CDate(eddRow("result_date")))
         Catch ex As Exception
             ' On failure this returns at most 40 characters of the error text instead of a code.
-            Return ex.Message.Substring(0, Math.Min(ex.Message.Length - 1, 40))
+            Return ex.Message.Substring(0, Math.Min(ex.Message.Length, 40))
         End Try
     End Function
 

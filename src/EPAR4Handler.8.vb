@@ -18,7 +18,7 @@ Partial Public Class EPAR4Handler : Inherits EddCustomHandler
         Catch ex As Exception
             ' On any failure the caller receives up to 40 characters of the error message in place
             ' of a code, rather than an exception.
-            Return ex.Message.Substring(0, Math.Min(ex.Message.Length - 1, 40))
+            Return ex.Message.Substring(0, Math.Min(ex.Message.Length, 40))
         End Try
     End Function
 
