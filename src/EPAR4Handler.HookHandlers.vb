@@ -28,27 +28,27 @@ Partial Public Class EPAR4Handler
     Friend Sub ERR35(e As System.Data.DataColumnChangeEventArgs)
         Dim drow As DataRow = e.Row
         ' When surf_elev has a value, each of the three elevation columns is checked on its own
-        ' and carries its own error 22.
+        ' and carries its own customError22.
         If Not drow("surf_elev") Is DBNull.Value Then
             If drow("elev_unit") Is DBNull.Value Then
-                AddError(e.Row, drow.Table.Columns("elev_unit"), CType(22, EddErrors))
+                AddError(e.Row, drow.Table.Columns("elev_unit"), EddErrors.customError22)
             Else
-                RemoveError(e.Row, drow.Table.Columns("elev_unit"), CType(22, EddErrors))
+                RemoveError(e.Row, drow.Table.Columns("elev_unit"), EddErrors.customError22)
             End If
             If drow("elev_datum_code") Is DBNull.Value Then
-                AddError(e.Row, drow.Table.Columns("elev_datum_code"), CType(22, EddErrors))
+                AddError(e.Row, drow.Table.Columns("elev_datum_code"), EddErrors.customError22)
             Else
-                RemoveError(e.Row, drow.Table.Columns("elev_datum_code"), CType(22, EddErrors))
+                RemoveError(e.Row, drow.Table.Columns("elev_datum_code"), EddErrors.customError22)
             End If
             If drow("elev_collect_method_code") Is DBNull.Value Then
-                AddError(e.Row, drow.Table.Columns("elev_collect_method_code"), CType(22, EddErrors))
+                AddError(e.Row, drow.Table.Columns("elev_collect_method_code"), EddErrors.customError22)
             Else
-                RemoveError(e.Row, drow.Table.Columns("elev_collect_method_code"), CType(22, EddErrors))
+                RemoveError(e.Row, drow.Table.Columns("elev_collect_method_code"), EddErrors.customError22)
             End If
         Else
-            RemoveError(e.Row, drow.Table.Columns("elev_unit"), CType(22, EddErrors))
-            RemoveError(e.Row, drow.Table.Columns("elev_datum_code"), CType(22, EddErrors))
-            RemoveError(e.Row, drow.Table.Columns("elev_collect_method_code"), CType(22, EddErrors))
+            RemoveError(e.Row, drow.Table.Columns("elev_unit"), EddErrors.customError22)
+            RemoveError(e.Row, drow.Table.Columns("elev_datum_code"), EddErrors.customError22)
+            RemoveError(e.Row, drow.Table.Columns("elev_collect_method_code"), EddErrors.customError22)
         End If
         drow = Nothing
     End Sub
@@ -158,19 +158,19 @@ Partial Public Class EPAR4Handler
         ' already set.
         _Err.Parse(e.Row.GetColumnError(e.Row.Table.Columns(countyName)))
         ' The county lookup runs only when state and county are both present and error 69 is not
-        ' on the column. In every other case error 28 is cleared.
+        ' on the column. In every other case customError28 is cleared.
         If (Not drow.IsNull(stateName)) AndAlso (Not drow.IsNull(countyName)) AndAlso Not _Err.Check(CType(69, EddErrors)) Then
             Dim dv As DataView = New DataView(_package.Tables("rt_county"))
             ' The county must match together with its state. The same county_code under another
             ' state_code still fails.
             dv.RowFilter = ($"county_code = '{e.Row(countyName).ToString().Replace("'", "''")}' and state_code = '{e.Row(stateName).ToString().Replace("'", "''")}'")
             If Not dv.ToTable.Rows.Count > 0 Then
-                AddError(e.Row, e.Row.Table.Columns(countyName), CType(28, EddErrors))
+                AddError(e.Row, e.Row.Table.Columns(countyName), EddErrors.customError28)
             Else
-                RemoveError(e.Row, e.Row.Table.Columns(countyName), CType(28, EddErrors))
+                RemoveError(e.Row, e.Row.Table.Columns(countyName), EddErrors.customError28)
             End If
         Else
-            RemoveError(e.Row, e.Row.Table.Columns(countyName), CType(28, EddErrors))
+            RemoveError(e.Row, e.Row.Table.Columns(countyName), EddErrors.customError28)
         End If
 
         drow = Nothing
@@ -201,12 +201,12 @@ Partial Public Class EPAR4Handler
 
             ' One zero coordinate is enough to require a remark.
             If isX OrElse isY Then
-                AddError(e.Row, e.Row.Table.Columns("remark"), CType(29, EddErrors))
+                AddError(e.Row, e.Row.Table.Columns("remark"), EddErrors.customError29)
             Else
-                RemoveError(e.Row, e.Row.Table.Columns("remark"), CType(29, EddErrors))
+                RemoveError(e.Row, e.Row.Table.Columns("remark"), EddErrors.customError29)
             End If
         Else
-            RemoveError(e.Row, e.Row.Table.Columns("remark"), CType(29, EddErrors))
+            RemoveError(e.Row, e.Row.Table.Columns("remark"), EddErrors.customError29)
 
         End If
         row = Nothing
@@ -223,36 +223,36 @@ Partial Public Class EPAR4Handler
             '******************Check VI first***********************
             Dim key As String = drow("sys_loc_code").ToString()
             ' DataRowCollection.Find needs a primary key on VI_Locations, or it throws. A hit here
-            ' clears error 30 without touching the database.
+            ' clears customError30 without touching the database.
             Dim viRow As DataRow = VI_Locations.Rows.Find(key)
             If viRow IsNot Nothing Then
-                RemoveError(e.Row, e.Row.Table.Columns("sys_loc_code"), CType(30, EddErrors))
+                RemoveError(e.Row, e.Row.Table.Columns("sys_loc_code"), EddErrors.customError30)
                 Exit Sub
             End If
 
             '*********************************************************
             '*************Check database location table***************
             If _package.Connection Is Nothing Then
-                AddError(e.Row, e.Row.Table.Columns("sys_loc_code"), CType(30, EddErrors))
+                AddError(e.Row, e.Row.Table.Columns("sys_loc_code"), EddErrors.customError30)
             ElseIf Not _package.Tables("dt_location").Select($"facility_id={_package.Connection.FacilityId} and sys_loc_code='{key.Replace("'", "''")}'").Length <> 0 Then
                 ' Only codes the database confirmed are cached. A miss is queried again on every
                 ' later edit of the same value.
                 If Not dbSysLocCodes.Contains(key) Then
                     Dim result As Object = _package.Connection.ExecuteScalar($"select sys_loc_code from dt_location where facility_id={_package.Connection.FacilityId} and sys_loc_code='{key.Replace("'", "''")}'")
                     If result Is Nothing Then
-                        AddError(e.Row, e.Row.Table.Columns("sys_loc_code"), CType(30, EddErrors))
+                        AddError(e.Row, e.Row.Table.Columns("sys_loc_code"), EddErrors.customError30)
                     Else
                         dbSysLocCodes.Add(key)
-                        RemoveError(e.Row, e.Row.Table.Columns("sys_loc_code"), CType(30, EddErrors))
+                        RemoveError(e.Row, e.Row.Table.Columns("sys_loc_code"), EddErrors.customError30)
                     End If
                 Else
-                    RemoveError(e.Row, e.Row.Table.Columns("sys_loc_code"), CType(30, EddErrors))
+                    RemoveError(e.Row, e.Row.Table.Columns("sys_loc_code"), EddErrors.customError30)
                 End If
             Else
-                RemoveError(e.Row, e.Row.Table.Columns("sys_loc_code"), CType(30, EddErrors))
+                RemoveError(e.Row, e.Row.Table.Columns("sys_loc_code"), EddErrors.customError30)
             End If
         Else
-            RemoveError(e.Row, e.Row.Table.Columns("sys_loc_code"), CType(30, EddErrors))
+            RemoveError(e.Row, e.Row.Table.Columns("sys_loc_code"), EddErrors.customError30)
         End If
 
         drow = Nothing
@@ -270,33 +270,33 @@ Partial Public Class EPAR4Handler
             Dim key As String = drow("building_code").ToString()
             Dim viRow As DataRow = VI_Bldg_Address.Rows.Find(key)
             If viRow IsNot Nothing Then
-                RemoveError(e.Row, e.Row.Table.Columns("building_code"), CType(31, EddErrors))
+                RemoveError(e.Row, e.Row.Table.Columns("building_code"), EddErrors.customError31)
                 Exit Sub
             End If
 
             '*********************************************************
             '*************Check database subfacility table************
             If _package.Connection Is Nothing Then
-                AddError(e.Row, e.Row.Table.Columns("building_code"), CType(31, EddErrors))
+                AddError(e.Row, e.Row.Table.Columns("building_code"), EddErrors.customError31)
             ElseIf Not _package.Tables("dt_subfacility").Select($"facility_id={_package.Connection.FacilityId} and subfacility_code='{key.Replace("'", "''")}'").Length <> 0 Then
                 ' Only confirmed subfacility codes are cached, so misses are queried again on each
                 ' edit.
                 If Not dbSubfacilities.Contains(key) Then
                     Dim result As Object = _package.Connection.ExecuteScalar($"select subfacility_code from dt_subfacility where facility_id={_package.Connection.FacilityId} and subfacility_code='{key.Replace("'", "''")}'")
                     If result Is Nothing Then
-                        AddError(e.Row, e.Row.Table.Columns("building_code"), CType(31, EddErrors))
+                        AddError(e.Row, e.Row.Table.Columns("building_code"), EddErrors.customError31)
                     Else
                         dbSubfacilities.Add(key)
-                        RemoveError(e.Row, e.Row.Table.Columns("building_code"), CType(31, EddErrors))
+                        RemoveError(e.Row, e.Row.Table.Columns("building_code"), EddErrors.customError31)
                     End If
                 Else
-                    RemoveError(e.Row, e.Row.Table.Columns("building_code"), CType(31, EddErrors))
+                    RemoveError(e.Row, e.Row.Table.Columns("building_code"), EddErrors.customError31)
                 End If
             Else
-                RemoveError(e.Row, e.Row.Table.Columns("building_code"), CType(31, EddErrors))
+                RemoveError(e.Row, e.Row.Table.Columns("building_code"), EddErrors.customError31)
             End If
         Else
-            RemoveError(e.Row, e.Row.Table.Columns("building_code"), CType(31, EddErrors))
+            RemoveError(e.Row, e.Row.Table.Columns("building_code"), EddErrors.customError31)
         End If
 
         drow = Nothing
@@ -310,9 +310,9 @@ Partial Public Class EPAR4Handler
         Dim drow As DataRow = e.Row
         ' The error is cleared whenever duration is empty or duration_unit has a value.
         If (Not drow.IsNull("duration")) AndAlso drow.IsNull("duration_unit") Then
-            AddError(e.Row, e.Row.Table.Columns("duration_unit"), CType(45, EddErrors))
+            AddError(e.Row, e.Row.Table.Columns("duration_unit"), EddErrors.customError45)
         Else
-            RemoveError(e.Row, e.Row.Table.Columns("duration_unit"), CType(45, EddErrors))
+            RemoveError(e.Row, e.Row.Table.Columns("duration_unit"), EddErrors.customError45)
         End If
         drow = Nothing
     End Sub
@@ -326,9 +326,9 @@ Partial Public Class EPAR4Handler
 
         ' The error is cleared whenever air_volume is empty or air_volume_unit has a value.
         If (Not drow.IsNull("air_volume")) AndAlso drow.IsNull("air_volume_unit") Then
-            AddError(e.Row, e.Row.Table.Columns("air_volume_unit"), CType(46, EddErrors))
+            AddError(e.Row, e.Row.Table.Columns("air_volume_unit"), EddErrors.customError46)
         Else
-            RemoveError(e.Row, e.Row.Table.Columns("air_volume_unit"), CType(46, EddErrors))
+            RemoveError(e.Row, e.Row.Table.Columns("air_volume_unit"), EddErrors.customError46)
         End If
         drow = Nothing
     End Sub
@@ -354,9 +354,9 @@ Partial Public Class EPAR4Handler
                 ' sampleTypeCode_for_DQM21 must therefore be upper-case to match. A null
                 ' percent_moisture is flagged for SO and SE samples of the listed types only.
                 If (drow("percent_moisture") Is DBNull.Value) AndAlso (ToUpper(sampleRow("sample_matrix_code")) = "SO" OrElse ToUpper(sampleRow("sample_matrix_code")) = "SE") AndAlso sampleTypeCode_for_DQM21.Contains(ToUpper(sampleRow("sample_type_code"))) Then
-                    AddError(e.Row, e.Row.Table.Columns("percent_moisture"), CType(1, EddErrors))
+                    AddError(e.Row, e.Row.Table.Columns("percent_moisture"), EddErrors.customError1)
                 Else
-                    RemoveError(e.Row, e.Row.Table.Columns("percent_moisture"), CType(1, EddErrors))
+                    RemoveError(e.Row, e.Row.Table.Columns("percent_moisture"), EddErrors.customError1)
                 End If
             Catch ex As Exception
 
