@@ -316,8 +316,7 @@ Partial Public Class EPAR4Handler
 
     Friend Sub ERR24(ByVal e As System.Data.DataColumnChangeEventArgs)
         Dim row As DataRow = e.Row
-        ' Replicate types are read from the list named for ERR39, not a separate ERR24 list.
-        If row.IsNull("sample_date") AndAlso sampleTypeCode_for_ERR39.Contains(row("sample_type_code").ToString.ToUpper) Then
+        If row.IsNull("sample_date") AndAlso sampleTypeCode_for_ERR24.Contains(row("sample_type_code").ToString.ToUpper) Then
             Me.AddError(e.Row, row.Table.Columns("sample_date"), EddErrors.MISSING_REPLICATE)
         Else
             Me.RemoveError(e.Row, row.Table.Columns("sample_date"), EddErrors.MISSING_REPLICATE)
@@ -402,8 +401,8 @@ Partial Public Class EPAR4Handler
     Friend Sub ValidateLabNameCode(ByVal e As DataColumnChangeEventArgs)
         Dim row As DataRow = e.Row
         ' An analysis location of LB or FL requires a lab name code, as customError14 says.
-        Dim location As String = row("analysis_location").ToString.ToUpper
-        If (location = "LB" OrElse location = "FL") AndAlso row.IsNull("lab_name_code") Then
+        Dim analysisLocation As String = row("analysis_location").ToString.ToUpper
+        If (analysisLocation = "LB" OrElse analysisLocation = "FL") AndAlso row.IsNull("lab_name_code") Then
             Me.AddError(e.Row, e.Row.Table.Columns("lab_name_code"), EddErrors.customError14)
         Else
             Me.RemoveError(e.Row, e.Row.Table.Columns("lab_name_code"), EddErrors.customError14)

@@ -51,14 +51,14 @@ Partial Public Class EPAR4Handler
         Dim cells As Object = e.cell.row.cells
         Dim fs As FileStream = Nothing
         If File.Exists(filename) Then
-            Dim tempColumn As EddColumn = Files.Columns("file_type")
-            If tempColumn.Lookup Is Nothing Then
+            Dim fileTypeColumn As EddColumn = Files.Columns("file_type")
+            If fileTypeColumn.Lookup Is Nothing Then
                 cells.Item("file_type").value = Path.GetExtension(filename)
             Else
                 Dim answers() As DataRowView
                 ' The first lookup match wins. Otherwise the raw extension, such as ".pdf", is
                 ' stored.
-                answers = tempColumn.Lookup.FindRows(Path.GetExtension(filename))
+                answers = fileTypeColumn.Lookup.FindRows(Path.GetExtension(filename))
                 If answers.Length > 0 Then
                     cells.Item("file_type").value = answers(0).Item("file_type")
                 Else
@@ -71,10 +71,10 @@ Partial Public Class EPAR4Handler
             ' throws before content is set.
             fs = New FileStream(filename, FileMode.Open, FileAccess.Read)
             Try
-                Dim unicoding As New UnicodeEncoding
+                Dim unicode As New UnicodeEncoding
                 ' The content field holds Base64 of the UTF-16 bytes of the text "edp.file::" plus
                 ' the full path. It does not hold the file's bytes.
-                cells.item("content").value = Convert.ToBase64String(unicoding.GetBytes("edp.file::" & filename))
+                cells.item("content").value = Convert.ToBase64String(unicode.GetBytes("edp.file::" & filename))
             Catch ex As Exception
             Finally
                 fs.Close()

@@ -15,7 +15,7 @@ Partial Public Class EPAR4Handler
 #Region "Validate Only"
 #End Region
 
-    Private _cachedSeverity As Integer
+    Private _testId As Integer
 #End Region
 
 #Region "EDD Hook Handlers"

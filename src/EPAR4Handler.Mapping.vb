@@ -59,8 +59,8 @@ Partial Public Class EPAR4Handler : Inherits EddCustomHandler
     ''' dt_sample, replacing any filter it held.
     ''' </summary>
     Public Function GetSampleId(ByVal eddRow As DataRow, ByVal targetRow As DataRow) As Integer
-        Static _tstLookupKey As String = String.Empty
-        Static _errorStatus As Integer
+        Static _lastSampleCode As String = String.Empty
+        Static _lastSampleId As Integer
         Dim dv As DataView
 
         Dim curSysId As String
@@ -70,19 +70,19 @@ Partial Public Class EPAR4Handler : Inherits EddCustomHandler
         Else
             curSysId = eddRow("sys_sample_code").ToString
         End If
-        If Not _tstLookupKey.Equals(curSysId) Then
-            _tstLookupKey = curSysId
+        If Not _lastSampleCode.Equals(curSysId) Then
+            _lastSampleCode = curSysId
             dv = targetRow.Table.DataSet.Tables("dt_sample").DefaultView
             ' Single quotes are doubled so a code containing an apostrophe stays one literal in
             ' the filter expression.
-            dv.RowFilter = "sys_sample_code = '" & _tstLookupKey.Replace("'", "''") & "'"
+            dv.RowFilter = "sys_sample_code = '" & _lastSampleCode.Replace("'", "''") & "'"
             If dv.Count > 0 Then
-                _errorStatus = CInt(dv(0)("sample_id"))
+                _lastSampleId = CInt(dv(0)("sample_id"))
             Else
-                _errorStatus = -1
+                _lastSampleId = -1
             End If
         End If
-        Return _errorStatus
+        Return _lastSampleId
 
     End Function
     ''' <summary>
@@ -91,7 +91,7 @@ Partial Public Class EPAR4Handler : Inherits EddCustomHandler
     ''' </summary>
     Public Function FindSampleId(ByVal eddrow As DataRow, ByVal targetRow As DataRow) As Integer
         Static _lastSampleCode As String = String.Empty
-        Static _cachedStatusCode As Integer
+        Static _lastSampleId As Integer
         Dim sysSampleCode As String
         Dim dv As DataView
         Dim code As Object = CreateFieldResultSampleCode(eddrow)
@@ -105,12 +105,12 @@ Partial Public Class EPAR4Handler : Inherits EddCustomHandler
             dv = targetRow.Table.DataSet.Tables("dt_sample").DefaultView
             dv.RowFilter = "sys_sample_code = '" & _lastSampleCode.Replace("'", "''") & "'"
             If dv.Count > 0 Then
-                _cachedStatusCode = CInt(dv(0)("sample_id"))
+                _lastSampleId = CInt(dv(0)("sample_id"))
             Else
-                _cachedStatusCode = -1
+                _lastSampleId = -1
             End If
         End If
-        Return _cachedStatusCode
+        Return _lastSampleId
 
     End Function
     Public Function FindTestId(ByVal eddRow As DataRow, ByVal targetRow As DataRow) As Integer
@@ -158,12 +158,12 @@ Partial Public Class EPAR4Handler : Inherits EddCustomHandler
             ' it parses between the # marks of the DataView expression.
             dv.RowFilter = String.Format(TestIdFilter, tak.sample_id, tak.analytic_method.Replace("'", "''"), tak.analysis_date.ToString("yyyy-MM-dd HH:mm:ss"), tak.fraction.Replace("'", "''"), tak.column_number.Replace("'", "''"), tak.test_type.Replace("'", "''"))
             If dv.Count > 0 Then
-                _cachedSeverity = CInt(dv(0)("test_id"))
+                _testId = CInt(dv(0)("test_id"))
             Else
-                _cachedSeverity = -1
+                _testId = -1
             End If
         End If
-        Return _cachedSeverity
+        Return _testId
     End Function
 
     ''' <summary>
@@ -312,17 +312,17 @@ Partial Public Class EPAR4Handler : Inherits EddCustomHandler
             If .IsNull(column) Then
                 Return False
             End If
-            Dim symbol As String = .Item(column).ToString()
-            If dbTaskCodes.ContainsKey(symbol) Then
-                Return dbTaskCodes(symbol)
+            Dim taskCode As String = .Item(column).ToString()
+            If dbTaskCodes.ContainsKey(taskCode) Then
+                Return dbTaskCodes(taskCode)
             Else
                 Dim tds As New DataSet()
-                _package.Connection.Fill(tds, "dt_task", New SafeSqlString(String.Format("select * from dt_task where task_code = '{0}' and facility_id = '{1}'", symbol.Replace("'", "''"), _formatDefinition.package.Connection.FacilityId)))
+                _package.Connection.Fill(tds, "dt_task", New SafeSqlString(String.Format("select * from dt_task where task_code = '{0}' and facility_id = '{1}'", taskCode.Replace("'", "''"), _formatDefinition.package.Connection.FacilityId)))
                 If tds.Tables("dt_task").Rows.Count > 0 Then
-                    dbTaskCodes.Add(symbol, False)
+                    dbTaskCodes.Add(taskCode, False)
                     Return False
                 Else
-                    dbTaskCodes.Add(symbol, True)
+                    dbTaskCodes.Add(taskCode, True)
                     Return True
                 End If
             End If

@@ -46,7 +46,7 @@ Partial Public Class EPAR4Handler
     Private _testAlternateKey As EarthSoft.EDP.EddCustomHandler.TestAlternateKey
 
     Private sampleTypeCode_for_ERR21 As System.Collections.Specialized.StringCollection = New System.Collections.Specialized.StringCollection()
-    Private sampleTypeCode_for_ERR39 As System.Collections.Specialized.StringCollection = New System.Collections.Specialized.StringCollection()
+    Private sampleTypeCode_for_ERR24 As System.Collections.Specialized.StringCollection = New System.Collections.Specialized.StringCollection()
     Private sampleTypeCode_for_DQM21 As System.Collections.Specialized.StringCollection = New System.Collections.Specialized.StringCollection()
     Private customError10Message As String
     Private dbSysLocCodes As List(Of String) = New List(Of String)()
@@ -76,13 +76,13 @@ Partial Public Class EPAR4Handler
 
     Public Sub New()
         ' These codes match the list in the customError11 and customError19 messages.
-        sampleTypeCode_for_ERR39.Add("TB")
-        sampleTypeCode_for_ERR39.Add("N")
-        sampleTypeCode_for_ERR39.Add("MB")
-        sampleTypeCode_for_ERR39.Add("FD")
-        sampleTypeCode_for_ERR39.Add("FB")
-        sampleTypeCode_for_ERR39.Add("EB")
-        sampleTypeCode_for_ERR39.Add("AB")
+        sampleTypeCode_for_ERR24.Add("TB")
+        sampleTypeCode_for_ERR24.Add("N")
+        sampleTypeCode_for_ERR24.Add("MB")
+        sampleTypeCode_for_ERR24.Add("FD")
+        sampleTypeCode_for_ERR24.Add("FB")
+        sampleTypeCode_for_ERR24.Add("EB")
+        sampleTypeCode_for_ERR24.Add("AB")
         ' These codes match the list in the customError1 and customError8 messages.
         sampleTypeCode_for_DQM21.Add("N")
         sampleTypeCode_for_DQM21.Add("FD")
@@ -174,9 +174,9 @@ Partial Public Class EPAR4Handler
                     ' item there throws InvalidCastException.
                     Select Case DirectCast(simp, XmlSchemaSimpleType).Name
                         Case "horz_accuracy_unit"
-                            For Each simp2 As XmlSchemaObject In DirectCast(DirectCast(simp, XmlSchemaSimpleType).Content, XmlSchemaSimpleTypeRestriction).Facets
-                                If simp2.GetType().Name = "XmlSchemaEnumerationFacet" Then
-                                    Dim val As String = DirectCast(simp2, XmlSchemaEnumerationFacet).Value
+                            For Each facet As XmlSchemaObject In DirectCast(DirectCast(simp, XmlSchemaSimpleType).Content, XmlSchemaSimpleTypeRestriction).Facets
+                                If facet.GetType().Name = "XmlSchemaEnumerationFacet" Then
+                                    Dim val As String = DirectCast(facet, XmlSchemaEnumerationFacet).Value
                                     Dim index As Integer = val.IndexOf("-")
                                     ' Only values with a dash after at least one character are
                                     ' kept. The key is the full enum value and the unit is the
@@ -192,9 +192,9 @@ Partial Public Class EPAR4Handler
                             Next
                             Exit Select
                         Case "elev_accuracy_unit"
-                            For Each simp3 As XmlSchemaObject In DirectCast(DirectCast(simp, XmlSchemaSimpleType).Content, XmlSchemaSimpleTypeRestriction).Facets
-                                If simp3.GetType().Name = "XmlSchemaEnumerationFacet" Then
-                                    Dim val As String = DirectCast(simp3, XmlSchemaEnumerationFacet).Value
+                            For Each facet As XmlSchemaObject In DirectCast(DirectCast(simp, XmlSchemaSimpleType).Content, XmlSchemaSimpleTypeRestriction).Facets
+                                If facet.GetType().Name = "XmlSchemaEnumerationFacet" Then
+                                    Dim val As String = DirectCast(facet, XmlSchemaEnumerationFacet).Value
                                     Dim index As Integer = val.IndexOf("-")
                                     If val.Length > 0 AndAlso index >= 1 Then
                                         ' Same rule as the horizontal units: the full enum value
