@@ -10,11 +10,11 @@ Partial Public Class EPAR4Handler
 
     Public Function CreateCOCMagMemberId(ByVal eddRow As DataRow) As Integer
 
-        Dim lab_id As Integer = GetCOCId(eddRow)
+        Dim coc_id As Integer = GetCOCId(eddRow)
         Dim coc_mag_id As Integer = GetCOCMagId(eddRow)
         Dim cas_rn As String = eddRow("cas_rn").ToString()
         Dim cacheString As String = String.Format("{0}-{1}-{2}-{3}-{4}-{5}", _
-                                                  lab_id, coc_mag_id, cas_rn, eddRow("analytic_method").ToString(), eddRow("total_or_dissolved").ToString(), eddRow("spm_contract_method_id").ToString())
+                                                  coc_id, coc_mag_id, cas_rn, eddRow("analytic_method").ToString(), eddRow("total_or_dissolved").ToString(), eddRow("spm_contract_method_id").ToString())
 
         ' Rows matching on all six values share one member ID. A new ID is drawn from the
         ' connection only the first time a combination appears.

@@ -63,15 +63,15 @@ Partial Public Class EPAR4Handler : Inherits EddCustomHandler
         Static _lastSampleId As Integer
         Dim dv As DataView
 
-        Dim curSysId As String
+        Dim sysSampleCode As String
         ' Atterberg rows carry the sample code in geo_sample_code.
         If (eddRow.Table.TableName = "VELBEVIK_Atterberg_v1") Then
-            curSysId = eddRow("geo_sample_code").ToString
+            sysSampleCode = eddRow("geo_sample_code").ToString
         Else
-            curSysId = eddRow("sys_sample_code").ToString
+            sysSampleCode = eddRow("sys_sample_code").ToString
         End If
-        If Not _lastSampleCode.Equals(curSysId) Then
-            _lastSampleCode = curSysId
+        If Not _lastSampleCode.Equals(sysSampleCode) Then
+            _lastSampleCode = sysSampleCode
             dv = targetRow.Table.DataSet.Tables("dt_sample").DefaultView
             ' Single quotes are doubled so a code containing an apostrophe stays one literal in
             ' the filter expression.

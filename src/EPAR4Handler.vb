@@ -218,7 +218,7 @@ Partial Public Class EPAR4Handler
 
     Private Sub AfterDataLoad(ByVal table As EddTable)
         Dim samplesMissingDepths As List(Of String) = New List(Of String)()
-        Dim filter As String
+        Dim sampleCode As String
         Dim builder As StringBuilder = New StringBuilder()
         ' The IN-list query is only started when a connection exists. Codes are only queued under
         ' the same condition, so Fill below never runs on an unprefixed builder.
@@ -230,18 +230,18 @@ Partial Public Class EPAR4Handler
             ' Only rows with no cat_sample_code get a generated code. Comment rows are skipped,
             ' and rows that already carry a code are never depth-filled.
             If row.IsNull("cat_sample_code") AndAlso Not IsCommentRow(row) Then
-                filter = CStr(CreateFieldSampleCode(row))
-                row("cat_sample_code") = filter
+                sampleCode = CStr(CreateFieldSampleCode(row))
+                row("cat_sample_code") = sampleCode
                 ' An empty generated code is never queued, which keeps "''" out of the IN list.
-                If Not _formatDefinition.package.Connection Is Nothing AndAlso Not String.IsNullOrEmpty(filter) Then
+                If Not _formatDefinition.package.Connection Is Nothing AndAlso Not String.IsNullOrEmpty(sampleCode) Then
                     If row.IsNull("start_depth") AndAlso row.IsNull("end_depth") Then
                         ' Duplicate codes are queued once, so each value appears only once in the
                         ' IN list.
-                        If Not samplesMissingDepths.Contains(filter) Then
-                            samplesMissingDepths.Add(filter)
+                        If Not samplesMissingDepths.Contains(sampleCode) Then
+                            samplesMissingDepths.Add(sampleCode)
                             ' Quotes are doubled for SQL. The trailing comma is trimmed before the
                             ' closing parenthesis, so codes A and B give "... in ('A','B')".
-                            builder.Append(String.Format("'{0}',", filter.Replace("'", "''")))
+                            builder.Append(String.Format("'{0}',", sampleCode.Replace("'", "''")))
                         End If
                     End If
                 End If
