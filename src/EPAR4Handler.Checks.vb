@@ -372,7 +372,7 @@ Partial Public Class EPAR4Handler
             ' The parent is looked up in the same table by sys_sample_code, and only the first
             ' match is compared. Location codes are compared without regard to case. A parent that
             ' is not found clears the error.
-            Dim parentRows() As DataRow = CType(e.Row.Table.Select("sys_sample_code='" + row("parent_sample_code").ToString.Replace("'", "''") + "'"), System.Data.DataRow())
+            Dim parentRows() As DataRow = e.Row.Table.Select("sys_sample_code='" + row("parent_sample_code").ToString.Replace("'", "''") + "'")
             If parentRows.Length > 0 Then
                 If parentRows(0)("sys_loc_code").ToString.ToLower <> row("sys_loc_code").ToString.ToLower Then
                     Me.AddError(e.Row, row.Table.Columns("sys_loc_code"), EddErrors.WRONG_PARENT)
@@ -423,7 +423,7 @@ Partial Public Class EPAR4Handler
 
             ' The next source is the package's dt_location, keyed by facility id and code. After
             ' that come this check's own cache and then the database.
-            If Not CType(_formatDefinition.package, DataSet).Tables("dt_location").Rows.Find(New Object() {_package.Connection.FacilityId, value}) Is Nothing Then
+            If Not _formatDefinition.package.Tables("dt_location").Rows.Find(New Object() {_package.Connection.FacilityId, value}) Is Nothing Then
                 Me.RemoveError(e.Row, e.Column, EddErrors.INVALID_PARENT_LOCATION)
                 Return
             End If

@@ -96,8 +96,7 @@ Partial Public Class EPAR4Handler
 
     Public Function GetIDQuery(ByVal query As String) As Integer
         Try
-            Dim sql As String = query
-            Dim id As Object = _formatDefinition.package.Connection.ExecuteScalar(sql)
+            Dim id As Object = _formatDefinition.package.Connection.ExecuteScalar(query)
             If Not id Is Nothing AndAlso id IsNot DBNull.Value Then
                 Return CInt(id)
             End If
@@ -112,7 +111,7 @@ Partial Public Class EPAR4Handler
     End Function
     Public Function CreateFieldSample(ByVal eddRow As System.Data.DataRow) As Boolean
         Dim dataRow() As DataRow
-        dataRow = DirectCast(_package.Tables("rt_sample_type"), System.Data.DataTable).Select("sample_type_code = '" & eddRow("sample_type_code") & "'")
+        dataRow = _package.Tables("rt_sample_type").Select("sample_type_code = '" & eddRow("sample_type_code") & "'")
         If dataRow.Length = 0 Then Return False
         ' Only the classes FQ and NF count as field samples. An unknown sample_type_code returns
         ' False.

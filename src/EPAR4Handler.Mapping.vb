@@ -437,7 +437,7 @@ Partial Public Class EPAR4Handler : Inherits EddCustomHandler
                     Do While reader.Read()
                         ' Key is MAG id-container-turnaround-filtered-preservative, with nulls as
                         ' empty text.
-                        Dim key As String = String.Format("{0}-{1}-{2}-{3}-{4}", reader.GetInt32(0).ToString(), reader.GetString(1).ToString(), If(reader.IsDBNull(2), String.Empty, reader.GetString(2)), If(reader.IsDBNull(3), String.Empty, reader.GetString(3)), If(reader.IsDBNull(4), String.Empty, reader.GetString(4)))
+                        Dim key As String = String.Format("{0}-{1}-{2}-{3}-{4}", reader.GetInt32(0).ToString(), reader.GetString(1), If(reader.IsDBNull(2), String.Empty, reader.GetString(2)), If(reader.IsDBNull(3), String.Empty, reader.GetString(3)), If(reader.IsDBNull(4), String.Empty, reader.GetString(4)))
 
                         _cocMagContIdsCache.Add(key, reader.GetInt32(5))
                     Loop
@@ -586,7 +586,7 @@ Partial Public Class EPAR4Handler : Inherits EddCustomHandler
                     _cocIdCache.Add(cocName, _formatDefinition.package.Connection.NewId(Connection.Ids.Chain_of_custody_id))
                 Else
                     _cocIdCache.Add(cocName, -1)
-                    _Log.Error("Unable to find chain_of_custody_id for " + cocName.ToString())
+                    _Log.Error("Unable to find chain_of_custody_id for " + cocName)
                 End If
             End If
         End If
@@ -686,13 +686,13 @@ Partial Public Class EPAR4Handler : Inherits EddCustomHandler
             End If
 
             If result > 0 Then
-                CocMagIdsCache.Add(key, CInt(result))
+                CocMagIdsCache.Add(key, result)
             ElseIf create Then
                 ' The new ID is stored under the key so later rows for the same COC, sample and
                 ' MAG reuse it.
                 CocMagIdsCache(key) = _formatDefinition.package.Connection.NewId(Connection.Ids.Chain_of_custody_mag_id)
             Else
-                _Log.Error("Unable to find coc_mag_id for: (COCId-SAMPLEID-MAG)" + key.ToString())
+                _Log.Error("Unable to find coc_mag_id for: (COCId-SAMPLEID-MAG)" + key)
                 CocMagIdsCache.Add(key, -1)
             End If
         End If
@@ -734,9 +734,8 @@ Partial Public Class EPAR4Handler : Inherits EddCustomHandler
             If result IsNot Nothing AndAlso result IsNot DBNull.Value Then
                 _sampleIdCache.Add(sys_sample_code, CInt(result))
             Else
-                Dim tables As DataTableCollection = _formatDefinition.package.Tables
                 If _formatDefinition.package.Tables.Contains("dt_sample") Then
-                    Dim tgt_sampleRows() As DataRow = _formatDefinition.package.Tables("dt_sample").Select(String.Format("facility_id={0} and sys_sample_code='{1}'", _formatDefinition.package.Connection.FacilityId, sys_sample_code.ToString().Replace("'", "''")))
+                    Dim tgt_sampleRows() As DataRow = _formatDefinition.package.Tables("dt_sample").Select(String.Format("facility_id={0} and sys_sample_code='{1}'", _formatDefinition.package.Connection.FacilityId, sys_sample_code.Replace("'", "''")))
                     If tgt_sampleRows.Length > 0 Then
                         _sampleIdCache.Add(sys_sample_code, CInt(tgt_sampleRows(0)("sample_id")))
                     Else

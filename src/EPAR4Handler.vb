@@ -144,7 +144,7 @@ Partial Public Class EPAR4Handler
 
         ' This relation links tests to their field sample. The percent moisture check is given it
         ' from both the sample side and the test side.
-        Sample_Tst = DirectCast(_testTable, EarthSoft.EDP.EddTable).ParentRelations("FK_TST_FSample")
+        Sample_Tst = _testTable.ParentRelations("FK_TST_FSample")
         ' If rt_sample_type or its needs_parent_sample column is absent, the ERR21 list stays
         ' empty and customError10Message stays Nothing.
         If efd.package.Tables.Contains("rt_sample_type") Then
